@@ -347,6 +347,9 @@ Public Class MouseGesture
 				End If
 				'// マウスのキャプチャを解放する。
 				ReleaseCapture()
+
+				'/ メッセージの破棄
+				Return True
 		End Select
 
 		Return False

@@ -10,11 +10,20 @@ Public Class MouseGestureTests
 	Const MOUSEEVENTF_ABSOLUTE = &H8000
 	Const MOUSEEVENTF_RIGHTDOWN = &H8
 	Const MOUSEEVENTF_RIGHTUP = &H10
+	Private Declare Function SetWindowsHookEx Lib "user32.dll" (ByVal idHook As Integer, ByVal HookProc As CallBack, ByVal hInstance As IntPtr, ByVal wParam As Integer) As Integer
+	Private Declare Function UnhookWindowsHookEx Lib "user32.dll" (ByVal idHook As Integer) As Boolean
+	Private Delegate Function CallBack(ByVal nCode As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As Integer
+	Const WH_MOUSE As Integer = 7
+	Const WM_RBUTTONDOWN As Integer = &H204
+	Const WM_RBUTTONUP As Integer = &H205
 
 	Private m_frmTarget As Form
 	Private m_blnMenuOpened As Boolean
 	Private WithEvents m_cGesture As MouseGesture
 	Private m_csEvents As New List(Of String)
+	Private m_cPassedProc As CallBack = AddressOf RecordPassed
+	Private m_hPassedHook As Integer
+	Private m_csPassed As New List(Of Integer)
 
 	<SetUp>
 	Public Sub SetUp()
@@ -27,12 +36,15 @@ Public Class MouseGestureTests
 		Pump()
 		m_blnMenuOpened = False
 		m_csEvents.Clear()
+		m_csPassed.Clear()
+		m_hPassedHook = SetWindowsHookEx(WH_MOUSE, m_cPassedProc, IntPtr.Zero, AppDomain.GetCurrentThreadId())
 		m_cGesture = New MouseGesture()
 	End Sub
 
 	<TearDown>
 	Public Sub TearDown()
 		m_cGesture.Dispose()
+		UnhookWindowsHookEx(m_hPassedHook)
 		m_frmTarget.ContextMenuStrip.Close()
 		m_frmTarget.Dispose()
 		Pump()
@@ -56,6 +68,12 @@ Public Class MouseGestureTests
 		mouse_event(MOUSEEVENTF_RIGHTUP, 0, 0, 0, UIntPtr.Zero)
 		Pump()
 	End Sub
+
+	''' <summary>Hooked before the component, so it sits after it in the chain and sees the right button messages that the component passes on to the form.</summary>
+	Private Function RecordPassed(ByVal nCode As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As Integer
+		If wParam.ToInt32() = WM_RBUTTONDOWN OrElse wParam.ToInt32() = WM_RBUTTONUP Then m_csPassed.Add(wParam.ToInt32())
+		Return 0
+	End Function
 
 	Private Sub CloseMenu()
 		m_frmTarget.ContextMenuStrip.Close()
@@ -86,6 +104,7 @@ Public Class MouseGestureTests
 		Assert.AreEqual("Start | Move 1 DOWN | Move 2 RIGHT | End DOWN,RIGHT", TakeEvents())
 		Assert.AreEqual({MouseGesture.Direction.DOWN, MouseGesture.Direction.RIGHT}, m_cGesture.Gesture())
 		Assert.IsFalse(m_blnMenuOpened)
+		Assert.IsEmpty(m_csPassed)
 	End Sub
 
 	<Test>
@@ -93,6 +112,7 @@ Public Class MouseGestureTests
 		Drag(100, 100)
 		Assert.AreEqual("", TakeEvents())
 		Assert.IsTrue(m_blnMenuOpened)
+		Assert.AreEqual({WM_RBUTTONDOWN, WM_RBUTTONUP}, m_csPassed)
 		CloseMenu()
 		Drag(100, 100, 100, 50)
 		Assert.AreEqual("Start | Move 1 UP | End UP", TakeEvents())
