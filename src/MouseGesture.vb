@@ -54,7 +54,7 @@ Public Class MouseGesture
 	Private m_blnIsAction As Boolean = False		 '/ マウスジェスチャー動作フラグ
 	Private m_blnMsgSkip As Boolean = False		  '/ メッセージをスキップするフラグ
 	Private m_blnDownSkip As Boolean = False		 '/ リンク下げメッセージをスキップ
-	Private m_blnUpSkip As Boolean = False		   '/ リンク上げメッセージをスキップ
+	Private m_blnUpSkip As Boolean = True		   '/ リンク上げメッセージをスキップ
 	Private m_intStartPosX As Integer				'/ 開始座標X
 	Private m_intStartPosY As Integer				'/ 開始座標Y
 	Private m_intLastPosX As Integer				 '/ 最後座標X
