@@ -69,9 +69,9 @@ Public Class MouseGesture
 #End Region
 
 #Region "▽Win32API定義"
-	Private Declare Auto Function SetWindowsHookEx Lib "User32.dll" (ByVal idHook As Integer, ByVal HookProc As CallBack, ByVal hInstance As IntPtr, ByVal wParam As Integer) As Integer
-	Private Declare Auto Function CallNextHookEx Lib "User32.dll" (ByVal idHook As Integer, ByVal nCode As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As Integer
-	Private Declare Auto Function UnhookWindowsHookEx Lib "User32.dll" (ByVal idHook As Integer) As Boolean
+	Private Declare Auto Function SetWindowsHookEx Lib "User32.dll" (ByVal idHook As Integer, ByVal HookProc As CallBack, ByVal hInstance As IntPtr, ByVal dwThreadId As Integer) As Integer
+	Private Declare Auto Function CallNextHookEx Lib "User32.dll" (ByVal hHook As Integer, ByVal nCode As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As Integer
+	Private Declare Auto Function UnhookWindowsHookEx Lib "User32.dll" (ByVal hHook As Integer) As Boolean
 
 	Private Declare Sub mouse_event Lib "user32.dll" _
 					(ByVal dwFlags As Integer, ByVal dx As Integer, ByVal dy As Integer, ByVal dwData As Integer, ByVal dwExtraInfo As UIntPtr)

@@ -10,8 +10,8 @@ Public Class MouseGestureTests
 	Const MOUSEEVENTF_ABSOLUTE = &H8000
 	Const MOUSEEVENTF_RIGHTDOWN = &H8
 	Const MOUSEEVENTF_RIGHTUP = &H10
-	Private Declare Function SetWindowsHookEx Lib "user32.dll" (ByVal idHook As Integer, ByVal HookProc As CallBack, ByVal hInstance As IntPtr, ByVal wParam As Integer) As Integer
-	Private Declare Function UnhookWindowsHookEx Lib "user32.dll" (ByVal idHook As Integer) As Boolean
+	Private Declare Function SetWindowsHookEx Lib "user32.dll" (ByVal idHook As Integer, ByVal HookProc As CallBack, ByVal hInstance As IntPtr, ByVal dwThreadId As Integer) As Integer
+	Private Declare Function UnhookWindowsHookEx Lib "user32.dll" (ByVal hHook As Integer) As Boolean
 	Private Delegate Function CallBack(ByVal nCode As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As Integer
 	Const WH_MOUSE As Integer = 7
 	Const WM_RBUTTONDOWN As Integer = &H204
