@@ -219,9 +219,7 @@ Public Class MouseGesture
 			'/ 停止時
 			If m_hHook = 0 Then Exit Sub
 
-			Dim blnRet As Boolean
-			blnRet = UnhookWindowsHookEx(m_hHook)
-			If blnRet = False Then
+			If UnhookWindowsHookEx(m_hHook) = False Then
 				Throw New Exception("UnhookWindowsHookEx Failed")
 			End If
 			m_hHook = 0
