@@ -62,7 +62,7 @@ static int RunHooks(int message)
 
 static void SendButton(int message, Bool press)
 {
-	if (!RunHooks(message)) XTestFakeButtonEvent(display, 3, press, CurrentTime);
+	if (!RunHooks(message)) XTestFakeButtonEvent(display, Button3, press, CurrentTime);
 }
 
 void mouse_event(int dwFlags, int dx, int dy, int dwData, uintptr_t dwExtraInfo)
